@@ -126,7 +126,7 @@ Public Class TraceOutputService
     ' The trace starts at the DIV tag itself.
     info.PageTrace = pageResponse.Substring(index)
     info.PageContent = _
-       pageResponse.Substring(0, index - 1)
+       pageResponse.Substring(0, index)
 
     Return info
   End Function

@@ -1,0 +1,6 @@
+<%@ Page Language="C#" Trace="false" %>
+<html>
+<body>
+<p>No trace here.</p>
+</body>
+</html>
