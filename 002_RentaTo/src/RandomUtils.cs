@@ -62,14 +62,13 @@ namespace RentaTo
             {
                 if (rnd.Next(0, 2) == 1)
                 {
-                    // The upper bound of Next is exclusive, so this gives 'A' to 'Y' and never
-                    // 'Z'.
-                    intValue = rnd.Next(65, 90);
+                    // The upper bound of Next is exclusive, so this gives 'A' to 'Z'.
+                    intValue = rnd.Next(65, 91);
                 }
                 else
                 {
-                    // Likewise 'a' to 'y'; 'z' is never produced.
-                    intValue = rnd.Next(97, 122);
+                    // Likewise 'a' to 'z'.
+                    intValue = rnd.Next(97, 123);
                 }
 
                 strRand += (char)intValue;
@@ -131,9 +130,8 @@ namespace RentaTo
 
         public static string GenerateLcid()
         {
-            // Passing Length - 1 as the exclusive bound means the last entry of Lcids is never
-            // picked.
-            int randId = GenerateInteger(0, Language.Lcids.Length - 1);
+            // The bound is exclusive, so every entry of Lcids, the last included, can be picked.
+            int randId = GenerateInteger(0, Language.Lcids.Length);
             return Language.Lcids[randId].lcid.ToString();
         }
     }

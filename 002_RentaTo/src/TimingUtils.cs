@@ -24,6 +24,12 @@ namespace RentaTo
             private long frequency;
             private decimal multiplier;
 
+            public QueryPerfCounter()
+            {
+                QueryPerformanceFrequency(out frequency);
+                multiplier = 1000000000m;    //nanoseconds per second
+            }
+
             public void Start()
             {
                 QueryPerformanceCounter(out start);
