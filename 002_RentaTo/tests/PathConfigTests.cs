@@ -68,12 +68,17 @@ namespace RentaTo.Tests
                 "<TestConfig><category comment='bad' percentage='-1'><path><URL>u</URL></path></category></TestConfig>"));
         }
 
+        private static TestCategories ThreeCategories(string affinity)
+        {
+            return TestData.Load("<TestConfig ThreadRelatedToCategory='" + affinity + "'>" +
+                "<category comment='a' percentage='50' /><category comment='b' percentage='30' /><category comment='c' percentage='20' />" +
+                "</TestConfig>");
+        }
+
         [Fact]
         public void GetCategoryPicksTheBandOfTheDraw()
         {
-            TestCategories tc = TestData.Load("<TestConfig>" +
-                "<category comment='a' percentage='50' /><category comment='b' percentage='30' /><category comment='c' percentage='20' />" +
-                "</TestConfig>");
+            TestCategories tc = ThreeCategories("false");
             Assert.Equal(new[] { 100, 50, 20 }, tc.categoryList.ToArray().Select(c => ((TestPath)c).percentage));
             Assert.Equal(100, tc.maxPercentage);
             try
@@ -93,9 +98,7 @@ namespace RentaTo.Tests
         [Fact]
         public void ThreadsKeepTheirCategoryUnderAffinity()
         {
-            TestCategories tc = TestData.Load("<TestConfig ThreadRelatedToCategory='true'>" +
-                "<category comment='a' percentage='50' /><category comment='b' percentage='30' /><category comment='c' percentage='20' />" +
-                "</TestConfig>");
+            TestCategories tc = ThreeCategories("true");
             tc.m_iGarraBexThreads = 10;
             PathConfig.AdjustThreads();
             Assert.Equal(new[] { 5, 3, 2 }, tc.categoryList.ToArray().Select(c => ((TestPath)c).threadsLeft));
