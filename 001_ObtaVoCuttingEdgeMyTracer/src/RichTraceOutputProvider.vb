@@ -29,7 +29,7 @@ Public Class RichTraceOutputProvider
   Private m_tracePrefix As String
   ''' <summary>
   ''' These fields are written by each PostProcess call and read by its later steps. The service
-  ''' keeps one provider instance for all requests.
+  ''' keeps one provider instance for all requests, so PostProcess runs one call at a time.
   ''' </summary>
   Private m_traceSuffix As String
   Private m_body As String
@@ -104,13 +104,16 @@ Public Class RichTraceOutputProvider
     ' 3. Extract the various sections
     ' 4. Build the HTML response
 
-    BreakTextIntoPieces(tracedText)
-    ' BreakTextIntoPieces must run first because it sets m_body and m_tracePrefix. The script
-    ' depends only on CollapseAll.
-    PrepareClientScript()
-    ExtractSections()
+    ' The fields below belong to one call at a time, as the service shares this instance.
+    SyncLock Me
+      BreakTextIntoPieces(tracedText)
+      ' BreakTextIntoPieces must run first because it sets m_body and m_tracePrefix. The script
+      ' depends only on CollapseAll.
+      PrepareClientScript()
+      ExtractSections()
 
-    Return BuildTraceOutput()
+      Return BuildTraceOutput()
+    End SyncLock
   End Function
 
   ''' <summary>
@@ -120,6 +123,11 @@ Public Class RichTraceOutputProvider
   ''' </summary>
   Private Sub BreakTextIntoPieces(ByVal tracedText As String)
 
+    ' Nothing is kept from an earlier call.
+    m_tracePrefix = String.Empty
+    m_traceSuffix = String.Empty
+    m_body = String.Empty
+    m_aspnetSignature = String.Empty
     ' If I am calling this method then surely this
     ' html contains trace output
     Dim index As Integer = tracedText.IndexOf("<table")

@@ -28,16 +28,15 @@ Public Class TraceStream
 
     ' Get the page response and deleagte all processing
     ' of the trace information to the trace output service
-    Dim encoding As New ASCIIEncoding
+    Dim encoding As New UTF8Encoding
     Dim traceContent As String
     Dim pageContent As String = encoding.GetString(buffer, offset, count)
     traceContent = TraceOutputService.Parse(pageContent)
 
     Dim newBytes() As Byte
     Dim numBytes As Integer
-    ' ASCII yields one byte per character, so this character count equals the length GetBytes
-    ' returns.
-    numBytes = traceContent.Length
+    ' UTF-8 may take several bytes for one character, so the bytes are counted.
+    numBytes = encoding.GetByteCount(traceContent)
     ReDim newBytes(numBytes)
     newBytes = encoding.GetBytes(traceContent)
 

@@ -56,4 +56,18 @@ Public Class RichProviderTests
     Assert.Throws(Of ArgumentException)(Sub() Provider("RequestDetails, NoSuchSection", Nothing))
   End Sub
 
+  <Fact>
+  Public Sub EachCallWritesOnlyItsOwnTrace()
+    Dim p As RichTraceOutputProvider = Provider(Nothing, Nothing)
+    Dim noTable As String = "<div id=""__asptrace"">no table</div>"
+    Dim withoutTable As String = p.PostProcess(noTable)
+    p.PostProcess(Trace)
+    Assert.Equal(withoutTable, p.PostProcess(noTable))
+
+    ' The service hands every request to the same provider, at the same time.
+    Dim other As String = Trace.Replace("Control Tree", "Form Collection")
+    Dim expected As String() = {p.PostProcess(Trace), p.PostProcess(other)}
+    System.Threading.Tasks.Parallel.For(0, 400, Sub(i) Assert.Equal(expected(i Mod 2), p.PostProcess(If(i Mod 2 = 0, Trace, other))))
+  End Sub
+
 End Class

@@ -40,7 +40,7 @@ Public Class SiteTests
   End Sub
 
   Private Shared Function [Get](ByVal page As String) As String
-    Using client As New WebClient()
+    Using client As New WebClient() With {.Encoding = System.Text.Encoding.UTF8}
       Return client.DownloadString(String.Format("http://127.0.0.1:{0}/{1}", SiteFixture.Port, page))
     End Using
   End Function
@@ -54,6 +54,8 @@ Public Class SiteTests
     Assert.Contains("<p>Hello, Ann</p>", html.Substring(0, pageEnd))
     Assert.Equal(pageEnd, html.IndexOf(b(0) & "<div id=""__asptrace"">"))
     Assert.EndsWith("</div>" & b(1), html)
+    Dim name As String = ChrW(&H17D) & "ofia"
+    Assert.Contains("<p>Hello, " & name & "</p>", [Get]("Traced.aspx?name=" & name))
   End Sub
 
   <Fact>
