@@ -9,7 +9,7 @@ namespace RentaTo
 {
     /// <summary>
     /// Static helpers that share one Random instance across all callers, including any test
-    /// threads.
+    /// threads; Random is not thread-safe, so its draws are made under rndLock.
     /// </summary>
     public class RandomUtils
     {
@@ -27,6 +27,7 @@ namespace RentaTo
         /// same tick produce the same sequence.
         /// </summary>
         private static Random rnd = new Random((int)DateTime.Now.Ticks);
+        private static readonly object rndLock = new object();
 
         /// <summary>
         /// Sleeps for a random time in [d1, d2) milliseconds; if d2 &lt;= d1 the delay is exactly
@@ -60,15 +61,18 @@ namespace RentaTo
             int intValue = 0;
             for (int i = 0; i < intStringSize; i++)
             {
-                if (rnd.Next(0, 2) == 1)
+                lock (rndLock)
                 {
-                    // The upper bound of Next is exclusive, so this gives 'A' to 'Z'.
-                    intValue = rnd.Next(65, 91);
-                }
-                else
-                {
-                    // Likewise 'a' to 'z'.
-                    intValue = rnd.Next(97, 123);
+                    if (rnd.Next(0, 2) == 1)
+                    {
+                        // The upper bound of Next is exclusive, so this gives 'A' to 'Z'.
+                        intValue = rnd.Next(65, 91);
+                    }
+                    else
+                    {
+                        // Likewise 'a' to 'z'.
+                        intValue = rnd.Next(97, 123);
+                    }
                 }
 
                 strRand += (char)intValue;
@@ -86,7 +90,10 @@ namespace RentaTo
             {
                 intMax = intMin;
             }
-            return rnd.Next(intMin, intMax);
+            lock (rndLock)
+            {
+                return rnd.Next(intMin, intMax);
+            }
         }
 
         public static string GenerateName()

@@ -87,6 +87,8 @@ namespace RentaTo
 				m_TestCategories.TestCaseDlls.Clear();
                 m_TestCategories = null;
 			}
+			// The round-robin login page index starts again for the new file.
+			iLoginPageIndex = 0;
 
 			m_TestCategories = new TestCategories();
 		}
@@ -222,7 +224,6 @@ namespace RentaTo
 		private static void ProcessThreadCategoryAffinity(XPathNavigator nav) {
 			string val = null;
 
-			m_TestCategories.ppLoginPageRoot = nav.Value;
 			if (nav.HasAttributes) {
 				val = nav.GetAttribute("ThreadRelatedToCategory", nav.NamespaceURI);
 				if (val != null && val.Length > 0) {
@@ -576,6 +577,11 @@ namespace RentaTo
 				//remove the occupied user id.  Ready to reuse it.
 				if (ppUserId >= 0 && PPOccupiedList.Contains(ppUserId)) {
 					PPOccupiedList.Remove(ppUserId);
+				}
+				// With every page held by another caller the search below would never end.
+				for (index = 0; index < pageCount && PPOccupiedList.Contains(index); index ++) {}
+				if (index == pageCount) {
+					throw new ApplicationException(string.Format("All {0} PPLoginPages are occupied", pageCount));
 				}
 
 				// In sequential mode the search starts just after the caller's previous id and

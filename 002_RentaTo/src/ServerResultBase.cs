@@ -429,7 +429,7 @@ namespace RentaTo
                 if (path.cookies.Count > 0)
                     AddCookies(fullPath, myRequestState, path);
 
-                if (path.postData.Count > 0)
+                if ((path.postData.Count > 0) || (myRequestState.m_HiddenDataArrayList.Count > 0))
                 {
                     // Post data is held back on the hidden-field fetch and sent with the follow-up
                     // request.
@@ -530,6 +530,12 @@ namespace RentaTo
             {
                 taskMessage = ex.ToString();
             }
+            finally
+            {
+                // Closing the error response gives its connection back to the group.
+                if (ex.Response != null)
+                    ex.Response.Close();
+            }
             return taskMessage;
         }
         private void SetRequestProperty(SinglePath path, HttpWebRequest request, System.Net.CookieContainer cookies,
@@ -580,10 +586,11 @@ namespace RentaTo
         /// </summary>
         private string GetNextState(string content, string query1, string query2)
         {
-            int startIndex = content.IndexOf(query1) + query1.Length + 1;
-            int startIndex2 = content.IndexOf(query2, startIndex) + query2.Length;
+            int startIndex = content.IndexOf(query1);
+            int startIndex2 = (startIndex < 0) ? -1 : content.IndexOf(query2, startIndex + query1.Length + 1);
 
-            int index1 = content.IndexOf("\"", startIndex2);
+            // A missing name or marker leaves index1 at -1, which gives the error below.
+            int index1 = (startIndex2 < 0) ? -1 : content.IndexOf("\"", startIndex2 + query2.Length);
             int index2 = content.IndexOf("\"", index1 + 1);
 
             if ((index1 < 0) || (index2 < 0))
@@ -596,9 +603,9 @@ namespace RentaTo
         private string GetViewState(string content, string query)
         {
             // The +1 skips the quote closing the name. For id="__VIEWSTATE" value="abc", the
-            // search starts after __VIEWSTATE" and returns abc.
-            int startIndex = content.IndexOf(query) + query.Length + 1;
-            int index1 = content.IndexOf("\"", startIndex);
+            // search starts after __VIEWSTATE" and returns abc. A missing name gives the error below.
+            int startIndex = content.IndexOf(query);
+            int index1 = (startIndex < 0) ? -1 : content.IndexOf("\"", startIndex + query.Length + 1);
             int index2 = content.IndexOf("\"", index1 + 1);
 
             if ((index1 < 0) || (index2 < 0))

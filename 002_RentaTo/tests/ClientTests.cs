@@ -88,10 +88,10 @@ namespace RentaTo.Tests
         }
 
         /// <summary>Runs one client on its own thread and gathers its events until it completes.</summary>
-        private List<ServerResultBase> Run(string url, int results)
+        private List<ServerResultBase> Run(TestCategories tc, int results)
         {
             var events = new List<ServerResultBase>();
-            var client = new TestClient(Load(url), new RunConditions(1, 1, 0, false, false, 0, 0, 0, 0, 0, null, null));
+            var client = new TestClient(tc, new RunConditions(1, 1, 0, false, false, 0, 0, 0, 0, 0, null, null));
             client.m_ServerResultEventHandler += (sender, r) => { lock (events) events.Add(r); };
             Thread t = new Thread(client.MainProcess) { Name = "client" };
             t.Start();
@@ -108,7 +108,7 @@ namespace RentaTo.Tests
         [Fact]
         public void ClientWithoutFormSendsEachPathAndReportsIt()
         {
-            var events = Run(server.Url, 3);
+            var events = Run(Load(server.Url), 3);
             Assert.Empty(events.OfType<ServerThreadError>().Select(e => e.strErrorMessage));
             lock (server.Seen)
             {
@@ -126,10 +126,28 @@ namespace RentaTo.Tests
         [Fact]
         public void RefusedUrlGivesThreadError()
         {
-            var events = Run("http://127.0.0.1:1/", 0);
+            var events = Run(Load("http://127.0.0.1:1/"), 0);
             Assert.NotEmpty(events.OfType<ServerThreadError>());
             Assert.Empty(events.OfType<ServerResult>());
             Assert.Single(events.OfType<ServerThreadComplete>());
+        }
+
+        [Fact]
+        public void HiddenFieldMissingFromThePageIsReportedAndNotPosted()
+        {
+            lock (server.Seen) server.Seen.Clear();
+            var events = Run(TestData.Load("<TestConfig><category comment='c' percentage='100'>" +
+                "<path comment='NoField'><URL>" + server.Url + "a</URL><HiddenInput name='__EVENTVALIDATION' /><PostData name='raw' value='r' /></path>" +
+                "<path comment='NoMarker'><URL>" + server.Url + "b</URL><HiddenInput name='__VIEWSTATE' value='data=' /><PostData name='raw' value='r' /></path>" +
+                "</category></TestConfig>"), 2);
+            Assert.Equal(new[] { "__EVENTVALIDATION", "__VIEWSTATE" }, events.OfType<ServerThreadError>()
+                .Select(e => e.strErrorMessage).Where(m => m.Contains("Could not find")).Select(m => m.Contains("__EVENTVALIDATION") ? "__EVENTVALIDATION" : "__VIEWSTATE"));
+            lock (server.Seen)
+            {
+                Assert.Equal(new[] { "GET /a cookie= x= ua= body=", "POST /a cookie= x= ua= body=raw=r",
+                    "GET /b cookie= x= ua= body=", "POST /b cookie= x= ua= body=raw=r" }, server.Seen);
+                server.Seen.Clear();
+            }
         }
 
         [Fact]

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
+using System.Threading.Tasks;
 using Xunit;
 
 namespace RentaTo.Tests
@@ -131,6 +132,10 @@ namespace RentaTo.Tests
         {
             TestCategories tc = TestData.Load(Paths);
             Assert.Equal(new[] { "login3.asp", "login4.asp", "login5.asp" }, tc.PPLoginPages.ToArray());
+            // A TestConfig after PPLogin leaves the login page root alone.
+            Assert.Equal(new[] { "login1.asp" }, TestData.Load("<TestConfig><PPLogin ppIDStart='1' ppIDEnd='1' ppext='.asp'>login</PPLogin>" +
+                "<TestConfig ThreadRelatedToCategory='True' /></TestConfig>").PPLoginPages.ToArray());
+            tc = TestData.Load(Paths);
 
             var round = new List<string>();
             for (int i = 0; i < 4; i++)
@@ -151,6 +156,10 @@ namespace RentaTo.Tests
             Assert.Equal("login5.asp", PathConfig.GetPassportLoginPath(tc, ref c));
             // All others are in use, so a gets back the page it frees.
             Assert.Equal("login3.asp", PathConfig.GetPassportLoginPath(tc, ref a));
+            // A fourth caller finds every page held.
+            int fourth = -1;
+            var wait = Task.Run(() => PathConfig.GetPassportLoginPath(tc, ref fourth));
+            Assert.IsType<ApplicationException>(Assert.Throws<AggregateException>(() => wait.Wait(5000)).InnerException);
             PathConfig.ResetPassportLogin();
             int d = -1;
             Assert.Equal("login3.asp", PathConfig.GetPassportLoginPath(tc, ref d));
