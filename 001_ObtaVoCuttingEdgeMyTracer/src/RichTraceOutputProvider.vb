@@ -104,7 +104,6 @@ Public Class RichTraceOutputProvider
     ' 3. Extract the various sections
     ' 4. Build the HTML response
 
-    ' The fields below belong to one call at a time, as the service shares this instance.
     SyncLock Me
       BreakTextIntoPieces(tracedText)
       ' BreakTextIntoPieces must run first because it sets m_body and m_tracePrefix. The script
