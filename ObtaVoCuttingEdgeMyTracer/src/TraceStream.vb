@@ -33,14 +33,9 @@ Public Class TraceStream
     Dim pageContent As String = encoding.GetString(buffer, offset, count)
     traceContent = TraceOutputService.Parse(pageContent)
 
-    Dim newBytes() As Byte
-    Dim numBytes As Integer
-    ' UTF-8 may take several bytes for one character, so the bytes are counted.
-    numBytes = encoding.GetByteCount(traceContent)
-    ReDim newBytes(numBytes)
-    newBytes = encoding.GetBytes(traceContent)
+    Dim newBytes() As Byte = encoding.GetBytes(traceContent)
 
     ' Now write out the new bytes
-    _outputStream.Write(newBytes, 0, numBytes)
+    _outputStream.Write(newBytes, 0, newBytes.Length)
   End Sub
 End Class

@@ -18,8 +18,8 @@ namespace RentaTo
 
         // MMRESULT constant
         private enum MMRESULT : uint {
-          TIMERR_NOERROR = (uint)0,          /* no error */
-          TIMERR_BASE    = (uint)96 ,
+          TIMERR_NOERROR = 0,          /* no error */
+          TIMERR_BASE    = 96 ,
           TIMERR_NOCANDO = (TIMERR_BASE + 1)  /* request not completed */
         }
 
@@ -39,7 +39,7 @@ namespace RentaTo
             get { return precision; }
             set
              {
-                MMRESULT result = (MMRESULT)timeBeginPeriod( value );
+                MMRESULT result = timeBeginPeriod( value );
                 if ( result != MMRESULT.TIMERR_NOERROR )
                     return;
                 precision = value;

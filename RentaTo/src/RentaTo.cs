@@ -74,7 +74,7 @@ namespace RentaTo
 					// The + 0.5 rounds to the nearest thread count. Example: percentages 50, 30
 					// and 20 with 10 threads give 5, 3 and 2. Rounding means the counts need not
 					// add up to the thread total.
-					tp.threadsLeft = (int)((int) m_TestCategories.m_iGarraBexThreads * tp.threadsRatio + 0.5);
+					tp.threadsLeft = (int)(m_TestCategories.m_iGarraBexThreads * tp.threadsRatio + 0.5);
 				}
 			}
 		}

@@ -1,4 +1,3 @@
-using RentaTo;
 using System;
 using System.Windows.Forms;
 
