@@ -188,10 +188,10 @@ Public Class RichTraceOutputProvider
     Dim buttonTemplate As String
     Dim buttonStylePart As String
     Dim buttonHtml As String
-    Dim tableEndIndex As Integer
+    Dim styleIndex As Integer
     Dim tableBlock As StringBuilder
     Dim buttonBlock As StringBuilder
-    Dim tempStr As String
+    Dim tableHtml As String
 
     For Each blockBody In blocks
 
@@ -255,12 +255,12 @@ Public Class RichTraceOutputProvider
         ' Inserting at offset 6 assumes the block begins with "<table".
         tableBlock.Insert("<table".Length, tableNamePart)
 
-        tempStr = tableBlock.ToString()
+        tableHtml = tableBlock.ToString()
         ' The display value is prepended to the last style attribute in the block. A block with
         ' no match, or a match only at offset 0, keeps its original display.
-        tableEndIndex = tempStr.LastIndexOf("style=""")
-        If tableEndIndex > 0 Then
-          tableBlock.Insert(tableEndIndex + "style=""".Length, _
+        styleIndex = tableHtml.LastIndexOf("style=""")
+        If styleIndex > 0 Then
+          tableBlock.Insert(styleIndex + "style=""".Length, _
                      (IIf(CollapseAll, "display:none;", "display:;")))
         End If
 

@@ -567,7 +567,7 @@ namespace RentaTo
 			int pageCount = testCategories.PPLoginPages.Count;
 			string s;
 			int index;
-			int client;
+			int draws;
 
 			if (pageCount == 0) {
 				return null;
@@ -587,13 +587,13 @@ namespace RentaTo
 				// In sequential mode the search starts just after the caller's previous id and
 				// wraps at pageCount.
 				index = ppUserId;
-				client = 0;
+				draws = 0;
 				do {
 					if (testCategories.ppUserIDRandom) {
 						index = RandomUtils.GenerateInteger(0, pageCount);
 						// After more than 100 random draws in one call, the random source is
 						// reseeded from the clock.
-						if (client ++ > 100) {
+						if (draws ++ > 100) {
 							RandomUtils.ResetRandomObj(new Random((int) (System.DateTime.Now.Ticks)));
 						}
 					} else {

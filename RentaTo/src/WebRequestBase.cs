@@ -369,17 +369,17 @@ namespace RentaTo
             newPath.comment = singlePath.comment;
             newPath.url = singlePath.url;
 
-            MoveArrayList(singlePath.cookies, newPath.cookies);
-            MoveArrayList(singlePath.hiddenInputData, newPath.hiddenInputData);
-            MoveArrayList(singlePath.postData, newPath.postData);
-            MoveArrayList(singlePath.queryString, newPath.queryString);
-            MoveArrayList(singlePath.webRequestProperty, newPath.webRequestProperty);
-            MoveArrayList(singlePath.resourceFileList, newPath.resourceFileList);
+            CopyArrayList(singlePath.cookies, newPath.cookies);
+            CopyArrayList(singlePath.hiddenInputData, newPath.hiddenInputData);
+            CopyArrayList(singlePath.postData, newPath.postData);
+            CopyArrayList(singlePath.queryString, newPath.queryString);
+            CopyArrayList(singlePath.webRequestProperty, newPath.webRequestProperty);
+            CopyArrayList(singlePath.resourceFileList, newPath.resourceFileList);
 
             return newPath;
         }
 
-        private void MoveArrayList(System.Collections.ArrayList list1, System.Collections.ArrayList list2)
+        private void CopyArrayList(System.Collections.ArrayList list1, System.Collections.ArrayList list2)
         {
             foreach (Object post in list1)
                 list2.Add(post);
@@ -449,17 +449,17 @@ namespace RentaTo
                 if (m_RunConditions.m_bIsDataLen || myRequestState.requireViewState == E_ViewState.Get_ViewState)
                     strContent = ProcessResponseStream(myRequestState, path);
 
-                string tmpString = null;
+                string methodName = null;
                 if (myRequestState.requireViewState == E_ViewState.Get_ViewState)
-                    tmpString = path.comment + "_Load";
+                    methodName = path.comment + "_Load";
                 else
-                    tmpString = path.comment;
+                    methodName = path.comment;
 
                 LogRequests(Thread.CurrentThread.Name, latency,
-                    myRequestState.requestData.Length, tmpString);
+                    myRequestState.requestData.Length, methodName);
                 if ((strContent != null) && m_RunConditions.m_bIsDataLen)
                 {
-                    LogMessage(string.Format("Response Text from {0} --\n{1}", tmpString, strContent));
+                    LogMessage(string.Format("Response Text from {0} --\n{1}", methodName, strContent));
                 }
 
                 // Returns the container this request used; on any exception the cookies passed in
