@@ -60,8 +60,8 @@ namespace RentaTo
 
             if (timer == null)
             {
-                // A period of -1 (Timeout.Infinite) fires the callback once after the interval.
-                timer = new Timer(new TimerCallback(func), null, interval, -1);    //fire only once
+                // A period of Timeout.Infinite fires the callback once after the interval.
+                timer = new Timer(new TimerCallback(func), null, interval, Timeout.Infinite);    //fire only once
             }
         }
 
